@@ -14,7 +14,7 @@ Module main
         If exe_name = String.Empty Then End
 
         ' GetProcessesByName expects the name without its extension, so "app.exe" becomes "app".
-        Dim exe_name_without_ext As String = exe_name.Substring(0, exe_name.LastIndexOf(".")).Trim
+        Dim exe_name_without_ext As String = Path.ChangeExtension(exe_name, Nothing).Trim
         If exe_name_without_ext = String.Empty Then End
 
         Try
@@ -28,6 +28,9 @@ Module main
                     If Not prc.CloseMainWindow() Then
                         prc.Kill()
                     End If
+                    Do Until prc.HasExited
+                        Threading.Thread.Sleep(100)
+                    Loop
                 Next
             Catch
             End Try
@@ -43,6 +46,7 @@ Module main
 
             End
         Catch ex As Exception
+            MessageBox.Show(ex.Message)
             End
         End Try
 

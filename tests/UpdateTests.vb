@@ -42,14 +42,15 @@ Public Class UpdateTests
     <Fact>
     Public Sub StopsTheAppCopiesTheDownloadAndStartsTheAppAgain()
         Dim folder As String = NewAppFolder()
-        File.Copy("/bin/sleep", folder & "/app.exe")
+        File.Copy("/bin/sh", folder & "/app.exe")
         File.WriteAllText(folder & "/keep.txt", "kept")
         WriteApp(folder & "/tmp_download/app.exe")
         File.WriteAllText(folder & "/tmp_download/lib/x.dll", "new")
 
-        Using running As Process = Process.Start(folder & "/app.exe", "60")
+        Using running As Process = Process.Start(folder & "/app.exe", "-c ""trap 'sleep 2; exit' TERM; sleep 9 & wait""")
             RunUpdate(folder, "app.exe")
-            Assert.True(running.WaitForExit(5000))
+            ' Update waits for an app that takes a while to close.
+            Assert.True(running.HasExited)
         End Using
 
         Assert.Equal("new", File.ReadAllText(folder & "/lib/x.dll"))
