@@ -18,8 +18,6 @@ Module main
         If exe_name_without_ext = String.Empty Then End
 
         Try
-            Dim myProcess As New Process()
-
             ' Errors while stopping processes are ignored so the copy is still attempted.
             Try
                 For Each prc As Process In Process.GetProcessesByName(exe_name_without_ext)
