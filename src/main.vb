@@ -62,11 +62,11 @@ Module main
         Next
 
         Dim dirInfos As DirectoryInfo() = dirInfo.GetDirectories()
-        For Each ddirInfo As DirectoryInfo In dirInfos
-            Dim currentSource As String = ddirInfo.FullName
+        For Each subDirInfo As DirectoryInfo In dirInfos
+            Dim currentSource As String = subDirInfo.FullName
             ' Rewrites the source prefix to the target, e.g. "...\tmp_download\lib" becomes
             ' "...\lib".
-            Dim currentTarget As String = ddirInfo.FullName.Replace(source, target)
+            Dim currentTarget As String = subDirInfo.FullName.Replace(source, target)
 
             DirectoryCopy(currentSource, currentTarget, exeName)
         Next
