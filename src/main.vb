@@ -58,7 +58,7 @@ Module main
         Dim fileInfos As FileInfo() = dirInfo.GetFiles()
 
         For Each fileInfo As FileInfo In fileInfos
-            File.Copy(source & "\\" & fileInfo.Name, target & "\\" & fileInfo.Name, True)
+            File.Copy(source & "\" & fileInfo.Name, target & "\" & fileInfo.Name, True)
         Next
 
         Dim dirInfos As DirectoryInfo() = dirInfo.GetDirectories()
